@@ -94,6 +94,14 @@ Public Class InventoryReportModule
                                            ByRef strErr As String, _
                                            ByRef returnReportList As List(Of InventoryReport_Data) _
                                            ) As Boolean
+        ' A fresh list, so a call never appends to a list the caller passes in.
+        returnReportList = New List(Of InventoryReport_Data)
+        ' processFunction and the ByRef processStep record how far the build got, so the error
+        ' text names the routine and step that threw.
+        Dim processFunction As String = ""
+        Dim processStep As String = ""
+
+        Try
         Dim df As StringFormatForReport_Data
 
         ' Format strings are read once and shared by every line of this report.
@@ -125,15 +133,6 @@ Public Class InventoryReportModule
                                + ", ReportID = " + reportID
             InventoryReportSQL.InsertDataToErrorLog(dbUtil, docConn, strText)
         End If
-
-        ' A fresh list, so a call never appends to a list the caller passes in.
-        returnReportList = New List(Of InventoryReport_Data)
-        ' processFunction and the ByRef processStep record how far the build got, so the error
-        ' text names the routine and step that threw.
-        Dim processFunction As String = ""
-        Dim processStep As String = ""
-
-        Try
             Select Case viewReportType
                 ' Purchases, direct receipts and receipts against orders share one routine
                 ' pair. They differ only in the adjust document type passed to the query.
@@ -2127,7 +2126,7 @@ Public Class InventoryReportModule
                 checkDocID = dtData.Rows(RowIndex)("DocumentID")
                 checkDocShopID = dtData.Rows(RowIndex)("ShopID")
                 checkDocDate = CDate(dtData.Rows(RowIndex)("DocumentDate"))
-                If reportViewType = ReportType.Report_TransferIn Then
+                If reportViewType = ReportType.Report_TransferIn Or reportViewType = ReportType.Report_TransferInWithCost Then
                     checkInventoryID = CInt(dtData.Rows(RowIndex)("FromInventoryID"))
                 Else
                     checkInventoryID = CInt(dtData.Rows(RowIndex)("ToInvID"))
@@ -2148,7 +2147,7 @@ Public Class InventoryReportModule
 
 
                 Select Case reportViewType
-                    Case ReportType.Report_TransferIn
+                    Case ReportType.Report_TransferIn, ReportType.Report_TransferInWithCost
                         docNumberFromAdjust = GetDocumentHeader(CStr(dtData.Rows(RowIndex)("FromDocumentTypeHeader")), _
                                                         CInt(dtData.Rows(RowIndex)("FromDocumentYear")), _
                                                         CInt(dtData.Rows(RowIndex)("FromDocumentMonth")), _
@@ -2204,14 +2203,14 @@ Public Class InventoryReportModule
 
                 matInvName = CStr(dtData.Rows(RowIndex)("InventoryName"))
                 Select Case reportViewType
-                    Case ReportType.Report_TransferIn
+                    Case ReportType.Report_TransferIn, ReportType.Report_TransferInWithCost
                         If IsDBNull(dtData.Rows(RowIndex)("FromInventoryName")) = False Then
                             fromInvName = CStr(dtData.Rows(RowIndex)("FromInventoryName"))
                         Else
                             fromInvName = ""
                         End If
                         toInvName = ""
-                    Case ReportType.Report_TransferOut
+                    Case ReportType.Report_TransferOut, ReportType.Report_TransferOutWithCost
 
                         If IsDBNull(dtData.Rows(RowIndex)("ToInventoryName")) = False Then
                             toInvName = CStr(dtData.Rows(RowIndex)("ToInventoryName"))
@@ -2686,7 +2685,7 @@ Public Class InventoryReportModule
                         End If
 
                         Select Case reportViewType
-                            Case ReportType.Report_TransferIn
+                            Case ReportType.Report_TransferIn, ReportType.Report_TransferInWithCost
                                 docNumberFromAdjust = GetDocumentHeader(CStr(dtData.Rows(indexDocDetail)("FromDocumentTypeHeader")), _
                                                             CInt(dtData.Rows(indexDocDetail)("FromDocumentYear")), _
                                                             CInt(dtData.Rows(indexDocDetail)("FromDocumentMonth")), _
@@ -2731,14 +2730,14 @@ Public Class InventoryReportModule
 
                         matInvName = CStr(dtData.Rows(indexDocDetail)("InventoryName"))
                         Select Case reportViewType
-                            Case ReportType.Report_TransferIn
+                            Case ReportType.Report_TransferIn, ReportType.Report_TransferInWithCost
                                 If IsDBNull(dtData.Rows(indexDocDetail)("FromInventoryName")) = False Then
                                     fromInvName = CStr(dtData.Rows(indexDocDetail)("FromInventoryName"))
                                 Else
                                     fromInvName = ""
                                 End If
                                 toInvName = ""
-                            Case ReportType.Report_TransferOut
+                            Case ReportType.Report_TransferOut, ReportType.Report_TransferOutWithCost
 
                                 If IsDBNull(dtData.Rows(indexDocDetail)("ToInventoryName")) = False Then
                                     toInvName = CStr(dtData.Rows(indexDocDetail)("ToInventoryName"))
