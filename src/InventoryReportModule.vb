@@ -2025,6 +2025,8 @@ Public Class InventoryReportModule
 
         End Select
 
+        ckIsDisplayTemplateCodeInDocumentNumber = InventoryReportSQL.IsDisplayTemplateCodeInDocumentNumber(dbUtil, docConn)
+
         processStep = "Get Average Price"
         ' Always loaded, because the without-cost variant values every line at the average
         ' price.

@@ -301,7 +301,7 @@ Friend Class InventoryReportSQL
         StrSQL = "Select d.*, dd.*, sd.InventoryName, sd.FromInventoryName, sd.FromInventoryID, " & _
                             " mg.MaterialGroupID, mg.MaterialGroupCode, " & _
                             " mg.MaterialGroupName, md.MaterialDeptID, md.MaterialDeptCode, md.MaterialDeptName, " & _
-                " m.MaterialCode, m.MaterialName, sd.DocumentTypeHeader, sd.FromDocumentTypeHeader, " & _
+                " m.MaterialCode, m.MaterialName, sd.DocumentTypeHeader, '' as TemplateCode, sd.FromDocumentTypeHeader, " & _
                 " sd.FromDocumentYear, sd.FromDocumentMonth, sd.FromDocumentNumber, sd.FromTemplateCode, pl.ProductLevelCode " & _
                  "From SelectDocumentForReceiveTransferReport" & reportID & " sd, Document d, DocDetail dd, " & _
                  " Materials m, MaterialDept md, MaterialGroup mg, ProductLevel pl " & _

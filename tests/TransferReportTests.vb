@@ -122,6 +122,19 @@ Public Class TransferReportTests
     End Sub
 
     <Fact>
+    Public Sub TemplateCodesStandBeforeTransferNumbers()
+        Insert("ProgramProperty", "ProgramTypeID, PropertyTypeID, PropertyID, PropertyValue", 3, 1, 25, 1)
+        Insert("DocumentTemplate", "TemplateID, TemplateShopID, TemplateCode", 5, 1, "NTH")
+        Execute("Update Document Set FromTemplateID = 5, FromTemplateShopID = 1 Where DocumentID In (2, 10)")
+
+        Dim lines = Report(ReportType.Report_TransferOut, ReportGroupBy.ByDocumentNumber, "3")
+        Assert.Equal({"NTH-TO202612/0003", "TO202612/0004"}, {lines(0).DocumentNumber, lines(3).DocumentNumber})
+        ' The receipt has no template of its own; its source transfer has.
+        lines = Report(ReportType.Report_TransferIn, ReportGroupBy.ByMaterial, "25")
+        Assert.Equal({"TI202612/0009", "NTH-TO202612/0005", "TO202612/0006"}, {lines(2).DocumentNumber, lines(2).ReferenceDocumentNumber, lines(14).ReferenceDocumentNumber})
+    End Sub
+
+    <Fact>
     Public Sub MaterialAndStoreFiltersNarrowTheLines()
         Dim materials = Function(lines As List(Of InventoryReportModule.InventoryReport_Data)) _
             lines.Where(Function(l) l.UnitName <> "").Select(Function(l) l.MaterialName).ToArray()
