@@ -1092,7 +1092,7 @@ Public Class InventoryReportModule
             End If
 
             ' The material summary is labelled with chName, which holds the material name set
-            ' at the material's first printed line.
+            ' when the material's first dtMaterial row is reached.
             If processMatSummary = True And RowIndex <> 0 Then
                 InventoryReport_Data.InsertSummaryDataIntoInventoryList(invenReportList, _
                                                                            chName, totalPriceData, _
@@ -1188,6 +1188,7 @@ Public Class InventoryReportModule
             If checkMatID <> dtMaterial.Rows(RowIndex)("MaterialID") Then
                 processMatID = True
                 checkMatID = dtMaterial.Rows(RowIndex)("MaterialID")
+                chName = CStr(dtMaterial.Rows(RowIndex)("MaterialName"))
             End If
 
             ' Reset for each dtMaterial row. The first matching line prints the date, the
@@ -1698,7 +1699,7 @@ Public Class InventoryReportModule
                                                                        CStr(dtAdjust.Rows(Index)("MaterialCode")), _
                                                                        chName, _
                                                                        unitName, _
-                                                                       Format(dtAdjust.Rows(Index)("ProductAmount"), reportStringFormat.StringFormat_Price), _
+                                                                       Format(dtAdjust.Rows(Index)("ProductAmount"), reportStringFormat.StringFormat_Amount), _
                                                                        Format(avgPricePerUnit, reportStringFormat.StringFormat_Price), _
                                                                        Format(lastPricePerUnit, reportStringFormat.StringFormat_Price), _
                                                                        Format(pricePerUnit, reportStringFormat.StringFormat_Price), _

@@ -207,8 +207,10 @@ Friend Class InventoryReportSQL
             End If
             StrSQL = "Select Distinct mg.MaterialGroupID, mg.MaterialGroupCode, mg.MaterialGroupName, md.MaterialDeptID, " & _
             " md.MaterialDeptCode, md.MaterialDeptName, m.MaterialID, m.MaterialCode, m.MaterialName, " & _
-            " sd.DocumentDate From MaterialGroup mg, MaterialDept md, Materials m, SelectDocumentForInventoryReport" & reportID & " sd" & _
+            " sd.DocumentDate From MaterialGroup mg, MaterialDept md, Materials m, SelectDocumentForInventoryReport" & reportID & " sd, Document d, DocDetail dd" & _
             " Where mg.MaterialGroupID = md.MaterialGroupID AND md.MaterialDeptID = m.MaterialDeptID AND " & _
+            " (d.DocumentID = sd.DocumentID AND d.ShopID = sd.ShopID OR d.DocumentIDRef = sd.DocumentID AND d.DocIDRefShopID = sd.ShopID) AND " & _
+            " d.DocumentID = dd.DocumentID AND d.ShopID = dd.ShopID AND dd.ProductID = m.MaterialID AND " & _
             " m.MaterialID IN (" & matIDList & ") Order by mg.MaterialGroupCode, mg.MaterialGroupName, md.MaterialDeptCode, " & _
             "md.MaterialDeptName, " & _
             " m.MaterialCode, m.MaterialName, m.MaterialID, sd.DocumentDate "
@@ -324,8 +326,9 @@ Friend Class InventoryReportSQL
             StrSQL = "Select Distinct mg.MaterialGroupID, mg.MaterialGroupCode, mg.MaterialGroupName, md.MaterialDeptID, " & _
             " md.MaterialDeptCode, md.MaterialDeptName, m.MaterialID, m.MaterialCode, m.MaterialName, " & _
             "sd.DocumentDate From MaterialGroup mg, MaterialDept md, Materials m, " & _
-            " SelectDocumentForReceiveTransferReport" & reportID & " sd" & _
+            " SelectDocumentForReceiveTransferReport" & reportID & " sd, DocDetail dd" & _
             " Where mg.MaterialGroupID = md.MaterialGroupID AND md.MaterialDeptID = m.MaterialDeptID AND " & _
+            " sd.DocumentID = dd.DocumentID AND sd.ShopID = dd.ShopID AND dd.ProductID = m.MaterialID AND " & _
             " m.MaterialID IN (" & matIDList & ") Order by mg.MaterialGroupCode, mg.MaterialGroupName, md.MaterialDeptCode, " & _
             "md.MaterialDeptName, " & _
             " m.MaterialCode, m.MaterialName, m.MaterialID, sd.DocumentDate "
@@ -428,8 +431,9 @@ Friend Class InventoryReportSQL
             StrSQL = "Select Distinct mg.MaterialGroupID, mg.MaterialGroupCode, mg.MaterialGroupName, md.MaterialDeptID, " & _
             " md.MaterialDeptCode, md.MaterialDeptName, m.MaterialID, m.MaterialCode, m.MaterialName, " & _
             " sd.DocumentDate From MaterialGroup mg, MaterialDept md, Materials m, " & _
-            " SelectDocumentForTransferReport" & reportID & " sd" & _
+            " SelectDocumentForTransferReport" & reportID & " sd, DocDetail dd" & _
             " Where mg.MaterialGroupID = md.MaterialGroupID AND md.MaterialDeptID = m.MaterialDeptID AND " & _
+            " sd.DocumentID = dd.DocumentID AND sd.ShopID = dd.ShopID AND dd.ProductID = m.MaterialID AND " & _
             " m.MaterialID IN (" & strCon & ") Order by mg.MaterialGroupCode, mg.MaterialGroupName, md.MaterialDeptCode, " & _
             "md.MaterialDeptName, " & _
             " m.MaterialCode, m.MaterialName, m.MaterialID, sd.DocumentDate "
@@ -523,8 +527,9 @@ Friend Class InventoryReportSQL
             StrSQL = "Select Distinct mg.MaterialGroupID, mg.MaterialGroupCode, mg.MaterialGroupName, md.MaterialDeptID, " & _
             " md.MaterialDeptCode, md.MaterialDeptName, m.MaterialID, m.MaterialCode, m.MaterialName, " & _
             " sd.DocumentDate From MaterialGroup mg, MaterialDept md, Materials m, " & _
-            " SelectDocumentForAddReduceReport" & reportID & " sd" & _
+            " SelectDocumentForAddReduceReport" & reportID & " sd, DocDetail dd" & _
             " Where mg.MaterialGroupID = md.MaterialGroupID AND md.MaterialDeptID = m.MaterialDeptID AND " & _
+            " sd.DocumentID = dd.DocumentID AND sd.ShopID = dd.ShopID AND dd.ProductID = m.MaterialID AND " & _
             " m.MaterialID IN (" & strCon & ") Order by mg.MaterialGroupCode, mg.MaterialGroupName, md.MaterialDeptCode, " & _
             "md.MaterialDeptName, " & _
             " m.MaterialCode, m.MaterialName, m.MaterialID, sd.DocumentDate "

@@ -121,7 +121,7 @@ Public Class PurchaseReportTests
 
         ' The receipt sets the December average and is the last price: 25.00 for flour.
         Assert.Equal({"D|01 December 2026|DR202612/0001||Flour|kg|10|25.00|25.00|25.00|0.00|250.00|17.50|267.50",
-                      "D||||Flour Edit# 1|kg|-1.00|25.00|25.00|25.00|0.00|-25.00|-1.75|-26.75",
+                      "D||||Flour Edit# 1|kg|-1|25.00|25.00|25.00|0.00|-25.00|-1.75|-26.75",
                       "D||||Sugar|kg|2|30.00|30.00|30.00|0.00|60.00|4.20|64.20",
                       "S||||Total||11||||0.00|285.00|19.95|304.95",
                       "D|||||||||||||",
@@ -136,7 +136,7 @@ Public Class PurchaseReportTests
         Dim lines = Show(Report(ReportType.Report_DirectRO, ReportGroupBy.ByMaterial, "39"))
 
         Assert.Equal({"D|01 December 2026|DR202612/0001||Flour|kg|10|25.00|25.00|25.00|0.00|250.00|17.50|267.50",
-                      "D|||| Edit# 1|kg|-1.00|25.00|25.00|25.00|0.00|-25.00|-1.75|-26.75",
+                      "D|||| Edit# 1|kg|-1|25.00|25.00|25.00|0.00|-25.00|-1.75|-26.75",
                       "S||||Flour||9||||0.00|225.00|15.75|240.75"}, lines.Skip(2).Take(3))
         Assert.Equal("G||||Grand Total||11||||0.00|285.00|19.95|304.95", lines.Last())
     End Sub
@@ -150,7 +150,7 @@ Public Class PurchaseReportTests
         AddLine(3, 1, 101, -2, 25)
 
         Assert.Equal({"D|02 December 2026|RO202612/0003|PO202612/0007|Flour|kg|10|25.00|25.00|25.00|0.00|250.00|17.50|267.50",
-                      "D||||Flour Edit# 2|kg|-2.00|25.00|25.00|25.00|0.00|-50.00|-3.50|-53.50",
+                      "D||||Flour Edit# 2|kg|-2|25.00|25.00|25.00|0.00|-50.00|-3.50|-53.50",
                       "S||||Total||8||||0.00|200.00|14.00|214.00",
                       "D|||||||||||||",
                       "G||||Grand Total||8||||0.00|200.00|14.00|214.00"},
@@ -170,9 +170,9 @@ Public Class PurchaseReportTests
 
         ' Beef has no line in the receipt: it follows the receipt's last line, inside its total.
         Assert.Equal({"D|01 December 2026|DR202612/0001||Flour|kg|10|25.00|25.00|25.00|0.00|250.00|17.50|267.50",
-                      "D||||Flour Edit# 1|kg|-1.00|25.00|25.00|25.00|0.00|-25.00|-1.75|-26.75",
+                      "D||||Flour Edit# 1|kg|-1|25.00|25.00|25.00|0.00|-25.00|-1.75|-26.75",
                       "D||||Flour|kg|4|25.00|25.00|25.00|0.00|100.00|7.00|107.00",
-                      "D||||Beef Edit# 1|box|-1.00|0.00|0.00|30.00|0.00|-30.00|-2.10|-32.10",
+                      "D||||Beef Edit# 1|box|-1|0.00|0.00|30.00|0.00|-30.00|-2.10|-32.10",
                       "S||||Total||12||||0.00|295.00|20.65|315.65",
                       "D|||||||||||||",
                       "D|02 December 2026|DR202612/0002||Sugar|kg|1|30.00|30.00|30.00|0.00|30.00|2.10|32.10",
@@ -180,6 +180,12 @@ Public Class PurchaseReportTests
                       "D|||||||||||||",
                       "G||||Grand Total||13||||0.00|325.00|22.75|347.75"},
                      Show(Report(ReportType.Report_DirectRO, ReportGroupBy.ByDocumentNumber, "39")))
+        ' Grouped by material, beef comes on its receipt's date and its subtotal bears its name.
+        Assert.Equal({"D|01 December 2026|DR202612/0001||Beef Edit# 1|box|-1|0.00|0.00|30.00|0.00|-30.00|-2.10|-32.10",
+                      "S||||Beef||-1||||0.00|-30.00|-2.10|-32.10"},
+                     Show(Report(ReportType.Report_DirectRO, ReportGroupBy.ByMaterial, "39")).SkipWhile(Function(l) Not l.Contains("Beef")).Take(2))
+        Assert.Contains("S||||Beef||-1||||0.00|-30.00|-2.10|-32.10",
+                        Show(Report(ReportType.Report_DirectRO, ReportGroupBy.ByMaterial, "39", onlySummary:=True)))
     End Sub
 
     <Fact>
