@@ -40,9 +40,9 @@ Public Class InventoryReportModule
                                            ByRef returnReportList As List(Of InventoryReport_Data) _
                                            ) As Boolean
         ' Joined as a comma-separated list for the query: "2, 4, 3".
-        Dim viewDocStatus As String = CStr(2) _
-                                        + ", " + CStr(4) _
-                                        + ", " + CStr(3)
+        Dim viewDocStatus As String = CStr(GlobalVariable.DOCUMENTSTATUS_APPROVE) _
+                                        + ", " + CStr(GlobalVariable.DOCUMENTSTATUS_FINISH) _
+                                        + ", " + CStr(GlobalVariable.DOCUMENTSTATUS_REFERED)
 
         Return DisplayInventoryReport(dbUtil, _
                                     docConn, _
@@ -144,9 +144,9 @@ Public Class InventoryReportModule
                             ' text.
                             adjustDocType = ""
                         Case ReportType.report_ReceiveFromPO
-                            adjustDocType = CStr(53)
+                            adjustDocType = CStr(GlobalVariable.DOCUMENTTYPE_ADJUSTROPO)
                         Case ReportType.Report_DirectRO
-                            adjustDocType = CStr(50)
+                            adjustDocType = CStr(GlobalVariable.DOCUMENTTYPE_ADJUSTDIRECTRO)
                         Case Else
                             adjustDocType = ""
                     End Select
@@ -1829,9 +1829,9 @@ Public Class InventoryReportModule
                     ' net-to-total ratio. Types 0 and 1 are taken as stored. Any other type
                     ' leaves lastPrice at 0 before the scaling below.
                     Select Case dtLastPrice.Rows(index)("ProductTaxType")
-                        Case 0, 1
+                        Case GlobalVariable.TAXTYPE_NOVAT, GlobalVariable.TAXTYPE_EXCLUDEVAT
                             lastPrice = CDec(dtLastPrice.Rows(index)("ProductPricePerUnit"))
-                        Case 2
+                        Case GlobalVariable.TAXTYPE_INCLUDEVAT
                             lastPrice = CalculatePricePerUnitWithoutVATFromDocDetail( _
                                                     CDec(dtLastPrice.Rows(index)("ProductPricePerUnit")), _
                                                     CDec(dtLastPrice.Rows(index)("ProductNetPrice")), _
@@ -1863,9 +1863,9 @@ Public Class InventoryReportModule
         ' previous row. For a tax type other than 0, 1 or 2, pricePerUnit keeps whatever value
         ' the caller passed in.
         Select Case dtDocDetail.Rows(indexInDocDetail)("ProductTaxType")
-            Case 0, 1
+            Case GlobalVariable.TAXTYPE_NOVAT, GlobalVariable.TAXTYPE_EXCLUDEVAT
                 pricePerUnit = CDec(dtDocDetail.Rows(indexInDocDetail)("ProductPricePerUnit"))
-            Case 2
+            Case GlobalVariable.TAXTYPE_INCLUDEVAT
                 pricePerUnit = CalculatePricePerUnitWithoutVATFromDocDetail( _
                             CDec(dtDocDetail.Rows(indexInDocDetail)("ProductPricePerUnit")), _
                             CDec(dtDocDetail.Rows(indexInDocDetail)("ProductNetPrice")), _
@@ -2290,9 +2290,9 @@ Public Class InventoryReportModule
                 amountExcludeVAT = CDec(avgPricePerUnit * dtData.Rows(RowIndex)("ProductAmount"))
 
                 Select Case dtData.Rows(RowIndex)("ProductTaxType")
-                    Case 0
+                    Case GlobalVariable.TAXTYPE_NOVAT
                         matVAT = 0
-                    Case 1, 2
+                    Case GlobalVariable.TAXTYPE_EXCLUDEVAT, GlobalVariable.TAXTYPE_INCLUDEVAT
                         matVAT = CalculateProductVAT(amountExcludeVAT, matVAT_Percent)
                 End Select
 
@@ -2771,9 +2771,9 @@ Public Class InventoryReportModule
                         amountExcludeVAT = CDec(avgPricePerUnit * dtData.Rows(indexDocDetail)("ProductAmount"))
 
                         Select Case dtData.Rows(indexDocDetail)("ProductTaxType")
-                            Case 0
+                            Case GlobalVariable.TAXTYPE_NOVAT
                                 matVAT = 0
-                            Case 1, 2
+                            Case GlobalVariable.TAXTYPE_EXCLUDEVAT, GlobalVariable.TAXTYPE_INCLUDEVAT
                                 matVAT = CalculateProductVAT(amountExcludeVAT, matVAT_Percent)
                         End Select
 

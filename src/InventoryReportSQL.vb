@@ -184,7 +184,7 @@ Friend Class InventoryReportSQL
                      " Where sd.DocumentID = d.DocumentIDRef AND sd.ShopID = d.DocIDRefShopID AND " & _
                      " d.DocumentID = dd.DocumentID AND d.ShopID = dd.ShopID AND dt.DocumentTypeID = d.DocumentTypeID AND " & _
                      " dt.ShopID = d.ShopID AND dt.LangID = 2 AND dt.ComputerID = 0 AND  d.DocumentStatus = " & _
-                     2 & " AND d.DocumentTypeID IN (" & adjustDocType & ") AND " & _
+                     GlobalVariable.DOCUMENTSTATUS_APPROVE & " AND d.DocumentTypeID IN (" & adjustDocType & ") AND " & _
                      " dd.ProductID = m.MaterialID AND m.MaterialDeptID = md.MaterialDeptID AND " & _
                      "d.ProductLevelID = pl.ProductLevelID AND  md.MaterialGroupID = mg.MaterialGroupID " & strCon & strOrder
             dtAdjustDoc = dbUtil.List(StrSQL, objCnn)
