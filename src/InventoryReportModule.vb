@@ -479,7 +479,7 @@ Public Class InventoryReportModule
         Dim totalText As String
 
         Dim pricePerUnit, avgPricePerUnit, lastPricePerUnit As Decimal
-        Dim docDate, docNumber, docNumberFromAdjust, invoiceRef As String
+        Dim docDate, docNumber, refDocNumber, invoiceRef As String
         Dim dueDate, remarkText, vendorName, productLevelCode As String
         Dim matGroupCode, matGroupName, matDeptCode, matDeptName, unitName, matCode, matName As String
         Dim totalResult As String
@@ -576,7 +576,7 @@ Public Class InventoryReportModule
 
         docDate = ""
         docNumber = ""
-        docNumberFromAdjust = ""
+        refDocNumber = ""
         invoiceRef = ""
         remarkText = ""
         vendorName = ""
@@ -623,7 +623,7 @@ Public Class InventoryReportModule
                         ' these lines because they were cleared after the previous detail
                         ' line.
                         InventoryReport_Data.InsertInventoryDataIntoList(invenReportList, _
-                                                                              docDate, docNumber, docNumberFromAdjust, invoiceRef, dueDate, productLevelCode, _
+                                                                              docDate, docNumber, refDocNumber, invoiceRef, dueDate, productLevelCode, _
                                                                               dt.MaterialGroupCode, dt.MaterialGroupName, dt.MaterialDeptCode, dt.MaterialDeptName, _
                                                                               dt.MaterialCode, dt.MaterialName, dt.UnitName, _
                                                                               dt.LastPricePerUnit, _
@@ -717,19 +717,19 @@ Public Class InventoryReportModule
                 Select Case reportViewType
                     Case ReportType.report_ReceiveFromPO
                         processStep = "Create Document Header For Reference Document"
-                        docNumberFromAdjust = GetDocumentHeader(CStr(dtData.Rows(RowIndex)("FromDocumentTypeHeader")), _
+                        refDocNumber = GetDocumentHeader(CStr(dtData.Rows(RowIndex)("FromDocumentTypeHeader")), _
                                                         CInt(dtData.Rows(RowIndex)("FromDocumentYear")), _
                                                         CInt(dtData.Rows(RowIndex)("FromDocumentMonth")), _
                                                         CStr(dtData.Rows(RowIndex)("FromDocumentNumber")), _
                                                         GlobalVariable.DocYearSettingType)
                         If ckIsDisplayTemplateCodeInDocumentNumber = True Then
                             If IsDBNull(dtData.Rows(RowIndex)("FromTemplateCode")) = True Then dtData.Rows(RowIndex)("FromTemplateCode") = ""
-                            docNumberFromAdjust = pRoMiSeUtil.pRoMiSeUtil.SetTemplateCodeToDocumentNumber(docNumberFromAdjust, _
+                            refDocNumber = pRoMiSeUtil.pRoMiSeUtil.SetTemplateCodeToDocumentNumber(refDocNumber, _
                                                                     CStr(dtData.Rows(RowIndex)("FromTemplateCode")))
 
                         End If
                     Case Else
-                        docNumberFromAdjust = ""
+                        refDocNumber = ""
                 End Select
 
                 ' Feature type 1 prints dates with StringFormat_Date_ForCydeBex and the
@@ -786,7 +786,7 @@ Public Class InventoryReportModule
                             docDate = ""
                         Case ReportGroupBy.ByDocumentNumber
                             docNumber = ""
-                            docNumberFromAdjust = ""
+                            refDocNumber = ""
                         Case ReportGroupBy.ByVendor
                             vendorName = ""
                         Case ReportGroupBy.ByMaterial
@@ -855,7 +855,7 @@ Public Class InventoryReportModule
             If viewOnlySummary = False Then
                 processStep = "Insert Data Into DataTable"
                 InventoryReport_Data.InsertInventoryDataIntoList(invenReportList, _
-                                                                     docDate, docNumber, docNumberFromAdjust, invoiceRef, dueDate, productLevelCode, _
+                                                                     docDate, docNumber, refDocNumber, invoiceRef, dueDate, productLevelCode, _
                                                                          matGroupCode, matGroupName, matDeptCode, matDeptName, matCode, matName, unitName, totalResult, totalText, pricePerUnitText, _
                                                                          amountText, netPriceText, netPriceIncludeVATText, productVAT, amountWithVAT, _
                                                                          remarkText, vendorName, "", "", "", "", InventoryReport_Data.ReportLineType.Detail)
@@ -876,7 +876,7 @@ Public Class InventoryReportModule
 
             ' Cleared so the following lines of the same document show the header only once.
             docNumber = ""
-            docNumberFromAdjust = ""
+            refDocNumber = ""
             docDate = ""
             remarkText = ""
             invoiceRef = ""
@@ -891,7 +891,7 @@ Public Class InventoryReportModule
             If viewOnlySummary = False Then
                 For Each dt As DocDetailReport_Data In retAdjstDocList
                     InventoryReport_Data.InsertInventoryDataIntoList(invenReportList, _
-                                                                          docDate, docNumber, docNumberFromAdjust, invoiceRef, dueDate, productLevelCode, _
+                                                                          docDate, docNumber, refDocNumber, invoiceRef, dueDate, productLevelCode, _
                                                                           dt.MaterialGroupCode, dt.MaterialGroupName, dt.MaterialDeptCode, dt.MaterialDeptName, _
                                                                           dt.MaterialCode, dt.MaterialName, dt.UnitName, _
                                                                           dt.LastPricePerUnit, _
@@ -967,7 +967,7 @@ Public Class InventoryReportModule
         Dim totalText As String
 
         Dim pricePerUnit, avgPricePerUnit, lastPricePerUnit As Decimal
-        Dim docDate, docNumber, docNumberFromAdjust, invoiceRef As String
+        Dim docDate, docNumber, refDocNumber, invoiceRef As String
         Dim dueDate, remarkText, vendorName, productLevelCode As String
         Dim matGroupCode, matGroupName, matDeptCode, matDeptName, unitName, matCode, matName As String
         Dim totalResult As String
@@ -1063,7 +1063,7 @@ Public Class InventoryReportModule
         matName = ""
         chName = ""
         docNumber = ""
-        docNumberFromAdjust = ""
+        refDocNumber = ""
         invoiceRef = ""
         remarkText = ""
         vendorName = ""
@@ -1270,20 +1270,20 @@ Public Class InventoryReportModule
 
                         Select Case reportViewType
                             Case ReportType.report_ReceiveFromPO
-                                docNumberFromAdjust = GetDocumentHeader(CStr(dtData.Rows(indexDocDetail)("FromDocumentTypeHeader")), _
+                                refDocNumber = GetDocumentHeader(CStr(dtData.Rows(indexDocDetail)("FromDocumentTypeHeader")), _
                                                             CInt(dtData.Rows(indexDocDetail)("FromDocumentYear")), _
                                                             CInt(dtData.Rows(indexDocDetail)("FromDocumentMonth")), _
                                                             CStr(dtData.Rows(indexDocDetail)("FromDocumentNumber")), _
                                                             GlobalVariable.DocYearSettingType)
                                 If ckIsDisplayTemplateCodeInDocumentNumber = True Then
                                     If IsDBNull(dtData.Rows(indexDocDetail)("FromTemplateCode")) = True Then dtData.Rows(indexDocDetail)("FromTemplateCode") = ""
-                                    docNumberFromAdjust = pRoMiSeUtil.pRoMiSeUtil.SetTemplateCodeToDocumentNumber(docNumberFromAdjust, _
+                                    refDocNumber = pRoMiSeUtil.pRoMiSeUtil.SetTemplateCodeToDocumentNumber(refDocNumber, _
                                                                                     CStr(dtData.Rows(indexDocDetail)("FromTemplateCode")))
 
                                 End If
 
                             Case Else
-                                docNumberFromAdjust = ""
+                                refDocNumber = ""
 
                         End Select
 
@@ -1347,7 +1347,7 @@ Public Class InventoryReportModule
 
                     If viewOnlySummary = False Then
                         InventoryReport_Data.InsertInventoryDataIntoList(invenReportList, _
-                                        docDate, docNumber, docNumberFromAdjust, invoiceRef, dueDate, productLevelCode, matGroupCode, matGroupName, _
+                                        docDate, docNumber, refDocNumber, invoiceRef, dueDate, productLevelCode, matGroupCode, matGroupName, _
                                         matDeptCode, matDeptName, matCode, matName, unitName, totalResult, totalText, pricePerUnitText, amountText, netPriceText, _
                                         netPriceIncludeVATText, productVAT, amountWithVAT, remarkText, vendorName, "", "", "", "", InventoryReport_Data.ReportLineType.Detail)
                     End If
@@ -1362,7 +1362,7 @@ Public Class InventoryReportModule
                     checkUnitID = CInt(dtData.Rows(indexDocDetail)("UnitID"))
 
                     docNumber = ""
-                    docNumberFromAdjust = ""
+                    refDocNumber = ""
                     docDate = ""
                     remarkText = ""
                     invoiceRef = ""
@@ -1375,7 +1375,7 @@ Public Class InventoryReportModule
                     If viewOnlySummary = False Then
                         For Each dt As DocDetailReport_Data In retAdjstDocList
                             InventoryReport_Data.InsertInventoryDataIntoList(invenReportList, _
-                                                                                  docDate, docNumber, docNumberFromAdjust, invoiceRef, dueDate, productLevelCode, _
+                                                                                  docDate, docNumber, refDocNumber, invoiceRef, dueDate, productLevelCode, _
                                                                                   dt.MaterialGroupCode, dt.MaterialGroupName, dt.MaterialDeptCode, dt.MaterialDeptName, _
                                                                                   dt.MaterialCode, dt.MaterialName, dt.UnitName, _
                                                                                   dt.LastPricePerUnit, _
@@ -1475,20 +1475,20 @@ Public Class InventoryReportModule
 
                                 Select Case reportViewType
                                     Case ReportType.report_ReceiveFromPO
-                                        docNumberFromAdjust = GetDocumentHeader(CStr(dtData.Rows(indexDocDetail)("FromDocumentTypeHeader")), _
+                                        refDocNumber = GetDocumentHeader(CStr(dtData.Rows(indexDocDetail)("FromDocumentTypeHeader")), _
                                                                     CInt(dtData.Rows(indexDocDetail)("FromDocumentYear")), _
                                                                     CInt(dtData.Rows(indexDocDetail)("FromDocumentMonth")), _
                                                                     CStr(dtData.Rows(indexDocDetail)("FromDocumentNumber")), _
                                                                     GlobalVariable.DocYearSettingType)
                                         If ckIsDisplayTemplateCodeInDocumentNumber = True Then
                                             If IsDBNull(dtData.Rows(indexDocDetail)("FromTemplateCode")) = True Then dtData.Rows(indexDocDetail)("FromTemplateCode") = ""
-                                            docNumberFromAdjust = pRoMiSeUtil.pRoMiSeUtil.SetTemplateCodeToDocumentNumber(docNumberFromAdjust, _
+                                            refDocNumber = pRoMiSeUtil.pRoMiSeUtil.SetTemplateCodeToDocumentNumber(refDocNumber, _
                                                                                             CStr(dtData.Rows(indexDocDetail)("FromTemplateCode")))
 
                                         End If
 
                                     Case Else
-                                        docNumberFromAdjust = ""
+                                        refDocNumber = ""
 
                                 End Select
 
@@ -1535,7 +1535,7 @@ Public Class InventoryReportModule
                     ' Prefixing matName gives, for example, "Flour Edit# 3" on the material's
                     ' first line. Trim drops the leading space when matName is blank.
                     InventoryReport_Data.InsertInventoryDataIntoList(invenReportList, _
-                                                                         docDate, docNumber, docNumberFromAdjust, invoiceRef, dueDate, productLevelCode, _
+                                                                         docDate, docNumber, refDocNumber, invoiceRef, dueDate, productLevelCode, _
                                                                          dt.MaterialGroupCode, dt.MaterialGroupName, dt.MaterialDeptCode, dt.MaterialDeptName, _
                                                                          dt.MaterialCode, Trim(matName + dt.MaterialName), dt.UnitName, _
                                                                          dt.LastPricePerUnit, _
@@ -1546,7 +1546,7 @@ Public Class InventoryReportModule
                                                                          remarkText, vendorName, "", "", "", "", InventoryReport_Data.ReportLineType.Detail)
 
                     docNumber = ""
-                    docNumberFromAdjust = ""
+                    refDocNumber = ""
                     docDate = ""
                     dueDate = ""
                     productLevelCode = ""
@@ -1970,7 +1970,7 @@ Public Class InventoryReportModule
         Dim productVAT As String
 
         Dim pricePerUnit, avgPricePerUnit, lastPricePerUnit As Decimal
-        Dim docDate, docNumber, docNumberFromAdjust, invoiceRef As String
+        Dim docDate, docNumber, refDocNumber, invoiceRef As String
         Dim dueDate, remarkText, productLevelCode As String
         Dim matGroupCode, matGroupName, matDeptCode, matDeptName, unitName, matCode, matName As String
         Dim matInvName, toInvName, fromInvName As String
@@ -2066,7 +2066,7 @@ Public Class InventoryReportModule
 
         docDate = ""
         docNumber = ""
-        docNumberFromAdjust = ""
+        refDocNumber = ""
         invoiceRef = ""
         matInvName = ""
         remarkText = ""
@@ -2151,7 +2151,7 @@ Public Class InventoryReportModule
 
                 Select Case reportViewType
                     Case ReportType.Report_TransferIn, ReportType.Report_TransferInWithCost
-                        docNumberFromAdjust = GetDocumentHeader(CStr(dtData.Rows(RowIndex)("FromDocumentTypeHeader")), _
+                        refDocNumber = GetDocumentHeader(CStr(dtData.Rows(RowIndex)("FromDocumentTypeHeader")), _
                                                         CInt(dtData.Rows(RowIndex)("FromDocumentYear")), _
                                                         CInt(dtData.Rows(RowIndex)("FromDocumentMonth")), _
                                                         CStr(dtData.Rows(RowIndex)("FromDocumentNumber")), _
@@ -2159,13 +2159,13 @@ Public Class InventoryReportModule
 
                         If ckIsDisplayTemplateCodeInDocumentNumber = True Then
                             If IsDBNull(dtData.Rows(RowIndex)("FromTemplateCode")) = True Then dtData.Rows(RowIndex)("FromTemplateCode") = ""
-                            docNumberFromAdjust = pRoMiSeUtil.pRoMiSeUtil.SetTemplateCodeToDocumentNumber(docNumberFromAdjust, _
+                            refDocNumber = pRoMiSeUtil.pRoMiSeUtil.SetTemplateCodeToDocumentNumber(refDocNumber, _
                                                                             CStr(dtData.Rows(RowIndex)("FromTemplateCode")))
 
                         End If
 
                     Case Else
-                        docNumberFromAdjust = ""
+                        refDocNumber = ""
 
                 End Select
 
@@ -2231,7 +2231,7 @@ Public Class InventoryReportModule
                             docDate = ""
                         Case ReportGroupBy.ByDocumentNumber
                             docNumber = ""
-                            docNumberFromAdjust = ""
+                            refDocNumber = ""
 
                         Case ReportGroupBy.ByFromInventory
                             fromInvName = ""
@@ -2335,7 +2335,7 @@ Public Class InventoryReportModule
                 ' discount, net, VAT and total. netPriceIncludeVATText fills price per unit
                 ' and pricePerUnitText fills discount.
                 InventoryReport_Data.InsertInventoryDataIntoList(invenReportList, _
-                                                                     docDate, docNumber, docNumberFromAdjust, invoiceRef, dueDate, _
+                                                                     docDate, docNumber, refDocNumber, invoiceRef, dueDate, _
                                                                      productLevelCode, matGroupCode, matGroupName, matDeptCode, _
                                                                      matDeptName, matCode, matName, unitName, totalResult, totalText, _
                                                                      netPriceIncludeVATText, amountText, pricePerUnitText, netPriceText, productVAT, amountWithVAT, _
@@ -2359,7 +2359,7 @@ Public Class InventoryReportModule
 
 
             docNumber = ""
-            docNumberFromAdjust = ""
+            refDocNumber = ""
             docDate = ""
             dueDate = ""
             productLevelCode = ""
@@ -2428,7 +2428,7 @@ Public Class InventoryReportModule
         Dim amountExcludeVAT As Decimal
 
         Dim pricePerUnit, avgPricePerUnit, lastPricePerUnit As Decimal
-        Dim docDate, docNumber, docNumberFromAdjust, invoiceRef As String
+        Dim docDate, docNumber, refDocNumber, invoiceRef As String
         Dim dueDate, remarkText, totalResult As String
         Dim matGroupCode, matGroupName, matDeptCode, matDeptName, unitName, matCode, matName As String
         Dim matInvName, fromInvName, toInvName As String
@@ -2505,7 +2505,7 @@ Public Class InventoryReportModule
 
         chName = ""
         docNumber = ""
-        docNumberFromAdjust = ""
+        refDocNumber = ""
         dueDate = ""
         productLevelCode = ""
         invoiceRef = ""
@@ -2689,19 +2689,19 @@ Public Class InventoryReportModule
 
                         Select Case reportViewType
                             Case ReportType.Report_TransferIn, ReportType.Report_TransferInWithCost
-                                docNumberFromAdjust = GetDocumentHeader(CStr(dtData.Rows(indexDocDetail)("FromDocumentTypeHeader")), _
+                                refDocNumber = GetDocumentHeader(CStr(dtData.Rows(indexDocDetail)("FromDocumentTypeHeader")), _
                                                             CInt(dtData.Rows(indexDocDetail)("FromDocumentYear")), _
                                                             CInt(dtData.Rows(indexDocDetail)("FromDocumentMonth")), _
                                                             CStr(dtData.Rows(indexDocDetail)("FromDocumentNumber")), _
                                                             GlobalVariable.DocYearSettingType)
                                 If ckIsDisplayTemplateCodeInDocumentNumber = True Then
                                     If IsDBNull(dtData.Rows(indexDocDetail)("FromTemplateCode")) = True Then dtData.Rows(indexDocDetail)("FromTemplateCode") = ""
-                                    docNumberFromAdjust = pRoMiSeUtil.pRoMiSeUtil.SetTemplateCodeToDocumentNumber(docNumberFromAdjust, _
+                                    refDocNumber = pRoMiSeUtil.pRoMiSeUtil.SetTemplateCodeToDocumentNumber(refDocNumber, _
                                                                                     CStr(dtData.Rows(indexDocDetail)("FromTemplateCode")))
 
                                 End If
                             Case Else
-                                docNumberFromAdjust = ""
+                                refDocNumber = ""
                         End Select
 
                         If IsDBNull(dtData.Rows(indexDocDetail)("DueDate")) = False Then
@@ -2810,7 +2810,7 @@ Public Class InventoryReportModule
 
                     If viewOnlySummary = False Then
                         InventoryReport_Data.InsertInventoryDataIntoList(invenReportList, _
-                                                                            docDate, docNumber, docNumberFromAdjust, invoiceRef, dueDate, productLevelCode, _
+                                                                            docDate, docNumber, refDocNumber, invoiceRef, dueDate, productLevelCode, _
                                                                             matGroupCode, matGroupName, matDeptCode, matDeptName, matCode, matName, unitName, totalResult, totalText, netPriceIncludeVATText, _
                                                                             amountText, pricePerUnitText, netPriceText, productVAT, amountWithVAT, _
                                                                             remarkText, "", matInvName, toInvName, fromInvName, "", InventoryReport_Data.ReportLineType.Detail)
@@ -2828,7 +2828,7 @@ Public Class InventoryReportModule
                     checkUnitID = CInt(dtData.Rows(indexDocDetail)("UnitID"))
 
                     docNumber = ""
-                    docNumberFromAdjust = ""
+                    refDocNumber = ""
                     docDate = ""
                     remarkText = ""
                     invoiceRef = ""
