@@ -475,14 +475,14 @@ Public Class InventoryReportModule
 
         Dim amountWithVAT, amountText As String
         Dim pricePerUnitText As String
-        Dim netPriceText, netPriceIncludeVATText As String
-        Dim totalText As String
+        Dim discountText, netPriceText As String
+        Dim avgPricePerUnitText As String
 
         Dim pricePerUnit, avgPricePerUnit, lastPricePerUnit As Decimal
         Dim docDate, docNumber, refDocNumber, invoiceRef As String
         Dim dueDate, remarkText, vendorName, productLevelCode As String
         Dim matGroupCode, matGroupName, matDeptCode, matDeptName, unitName, matCode, matName As String
-        Dim totalResult As String
+        Dim lastPricePerUnitText As String
         Dim productDiscount As Decimal
         Dim productVAT As String
 
@@ -830,13 +830,9 @@ Public Class InventoryReportModule
             processStep = "Get Material Average and Last Price Per Unit"
             Call GetMaterialAverageAndLastAndPricePerUnit(dtData, RowIndex, dtAverage, dtLast, avgPricePerUnit, lastPricePerUnit, _
                                               pricePerUnit, checkMaterialID, checkUnitID)
-            ' Variable names do not match their columns. totalText holds the average price,
-            ' totalResult the last price, netPriceText below the discount, and
-            ' netPriceIncludeVATText the net excluding VAT. The insert call places each in its
-            ' matching slot.
             pricePerUnitText = Format(pricePerUnit, reportStringFormat.StringFormat_Price)
-            totalText = Format(avgPricePerUnit, reportStringFormat.StringFormat_Price)
-            totalResult = Format(lastPricePerUnit, reportStringFormat.StringFormat_Price)
+            avgPricePerUnitText = Format(avgPricePerUnit, reportStringFormat.StringFormat_Price)
+            lastPricePerUnitText = Format(lastPricePerUnit, reportStringFormat.StringFormat_Price)
 
             amountText = Format(dtData.Rows(RowIndex)("ProductAmount"), reportStringFormat.StringFormat_Amount)
 
@@ -844,11 +840,11 @@ Public Class InventoryReportModule
             ' Example: 10 × 25.00 = 250.00, 4% gives 10.00, plus 5.00 gives 15.00.
             productDiscount = CDec(dtData.Rows(RowIndex)("ProductAmount") * dtData.Rows(RowIndex)("ProductPricePerUnit"))
             productDiscount = CDec(productDiscount * dtData.Rows(RowIndex)("ProductDiscount") / 100 + dtData.Rows(RowIndex)("ProductDiscountAmount"))
-            netPriceText = Format(productDiscount, reportStringFormat.StringFormat_Price)
+            discountText = Format(productDiscount, reportStringFormat.StringFormat_Price)
 
             ' ProductNetPrice fills the total-excluding-VAT column. The including-VAT column
             ' is ProductNetPrice plus ProductTax. Example: 100.00 + 7.00 = 107.00.
-            netPriceIncludeVATText = Format(dtData.Rows(RowIndex)("ProductNetPrice"), reportStringFormat.StringFormat_Price)
+            netPriceText = Format(dtData.Rows(RowIndex)("ProductNetPrice"), reportStringFormat.StringFormat_Price)
             productVAT = Format(dtData.Rows(RowIndex)("ProductTax"), reportStringFormat.StringFormat_Price)
             amountWithVAT = Format(dtData.Rows(RowIndex)("ProductNetPrice") + dtData.Rows(RowIndex)("ProductTax"), reportStringFormat.StringFormat_Price)
 
@@ -856,8 +852,8 @@ Public Class InventoryReportModule
                 processStep = "Insert Data Into DataTable"
                 InventoryReport_Data.InsertInventoryDataIntoList(invenReportList, _
                                                                      docDate, docNumber, refDocNumber, invoiceRef, dueDate, productLevelCode, _
-                                                                         matGroupCode, matGroupName, matDeptCode, matDeptName, matCode, matName, unitName, totalResult, totalText, pricePerUnitText, _
-                                                                         amountText, netPriceText, netPriceIncludeVATText, productVAT, amountWithVAT, _
+                                                                         matGroupCode, matGroupName, matDeptCode, matDeptName, matCode, matName, unitName, lastPricePerUnitText, avgPricePerUnitText, pricePerUnitText, _
+                                                                         amountText, discountText, netPriceText, productVAT, amountWithVAT, _
                                                                          remarkText, vendorName, "", "", "", "", InventoryReport_Data.ReportLineType.Detail)
             End If
             ' Totals are accumulated even in summary view, since they are all the summary-only
@@ -963,14 +959,14 @@ Public Class InventoryReportModule
 
         Dim amountWithVAT, amountText As String
         Dim pricePerUnitText As String
-        Dim netPriceText, netPriceIncludeVATText As String
-        Dim totalText As String
+        Dim discountText, netPriceText As String
+        Dim avgPricePerUnitText As String
 
         Dim pricePerUnit, avgPricePerUnit, lastPricePerUnit As Decimal
         Dim docDate, docNumber, refDocNumber, invoiceRef As String
         Dim dueDate, remarkText, vendorName, productLevelCode As String
         Dim matGroupCode, matGroupName, matDeptCode, matDeptName, unitName, matCode, matName As String
-        Dim totalResult As String
+        Dim lastPricePerUnitText As String
         Dim productDiscount As Decimal
         Dim productVAT As String
 
@@ -1331,25 +1327,25 @@ Public Class InventoryReportModule
                     Call GetMaterialAverageAndLastAndPricePerUnit(dtData, indexDocDetail, dtAverage, dtLast, _
                                                                        avgPricePerUnit, lastPricePerUnit, pricePerUnit, checkMatID, checkUnitID)
                     pricePerUnitText = Format(pricePerUnit, reportStringFormat.StringFormat_Price)
-                    totalText = Format(avgPricePerUnit, reportStringFormat.StringFormat_Price)
-                    totalResult = Format(lastPricePerUnit, reportStringFormat.StringFormat_Price)
+                    avgPricePerUnitText = Format(avgPricePerUnit, reportStringFormat.StringFormat_Price)
+                    lastPricePerUnitText = Format(lastPricePerUnit, reportStringFormat.StringFormat_Price)
                     amountText = Format(dtData.Rows(indexDocDetail)("ProductAmount"), reportStringFormat.StringFormat_Amount)
 
                     ' Same discount rule as the document routine: gross × percentage / 100
                     ' plus the fixed amount.
                     productDiscount = CDec(dtData.Rows(indexDocDetail)("ProductAmount") * dtData.Rows(indexDocDetail)("ProductPricePerUnit"))
                     productDiscount = CDec(productDiscount * dtData.Rows(indexDocDetail)("ProductDiscount") / 100 + dtData.Rows(indexDocDetail)("ProductDiscountAmount"))
-                    netPriceText = Format(productDiscount, reportStringFormat.StringFormat_Price)
+                    discountText = Format(productDiscount, reportStringFormat.StringFormat_Price)
 
-                    netPriceIncludeVATText = Format(dtData.Rows(indexDocDetail)("ProductNetPrice"), reportStringFormat.StringFormat_Price)
+                    netPriceText = Format(dtData.Rows(indexDocDetail)("ProductNetPrice"), reportStringFormat.StringFormat_Price)
                     productVAT = Format(dtData.Rows(indexDocDetail)("ProductTax"), reportStringFormat.StringFormat_Price)
                     amountWithVAT = Format(dtData.Rows(indexDocDetail)("ProductNetPrice") + dtData.Rows(indexDocDetail)("ProductTax"), reportStringFormat.StringFormat_Price)
 
                     If viewOnlySummary = False Then
                         InventoryReport_Data.InsertInventoryDataIntoList(invenReportList, _
                                         docDate, docNumber, refDocNumber, invoiceRef, dueDate, productLevelCode, matGroupCode, matGroupName, _
-                                        matDeptCode, matDeptName, matCode, matName, unitName, totalResult, totalText, pricePerUnitText, amountText, netPriceText, _
-                                        netPriceIncludeVATText, productVAT, amountWithVAT, remarkText, vendorName, "", "", "", "", InventoryReport_Data.ReportLineType.Detail)
+                                        matDeptCode, matDeptName, matCode, matName, unitName, lastPricePerUnitText, avgPricePerUnitText, pricePerUnitText, amountText, discountText, _
+                                        netPriceText, productVAT, amountWithVAT, remarkText, vendorName, "", "", "", "", InventoryReport_Data.ReportLineType.Detail)
                     End If
 
                     With totalPriceData
@@ -1963,10 +1959,10 @@ Public Class InventoryReportModule
         Dim RowIndex As Integer
 
         Dim amountWithVAT, amountText As String
-        Dim pricePerUnitText As String
-        Dim netPriceText, netPriceIncludeVATText As String
-        Dim totalText As String
-        Dim totalResult As String
+        Dim discountText As String
+        Dim netPriceText, pricePerUnitText As String
+        Dim avgPricePerUnitText As String
+        Dim lastPricePerUnitText As String
         Dim productVAT As String
 
         Dim pricePerUnit, avgPricePerUnit, lastPricePerUnit As Decimal
@@ -2278,13 +2274,13 @@ Public Class InventoryReportModule
             ' 100.00 net.
             If isForTransferWithCost = False Then
                 amountText = Format(dtData.Rows(RowIndex)("ProductAmount"), reportStringFormat.StringFormat_Amount)
-                netPriceIncludeVATText = Format(dtData.Rows(RowIndex)("ProductPricePerUnit"), reportStringFormat.StringFormat_Price)
+                pricePerUnitText = Format(dtData.Rows(RowIndex)("ProductPricePerUnit"), reportStringFormat.StringFormat_Price)
 
                 Call GetMaterialAveragePrice(dtData, RowIndex, dtAverage, _
                                                     avgPricePerUnit, checkMaterialID, checkUnitID)
 
                 ' The average price is what fills the price-per-unit column in this variant.
-                netPriceIncludeVATText = Format(avgPricePerUnit, reportStringFormat.StringFormat_Price)
+                pricePerUnitText = Format(avgPricePerUnit, reportStringFormat.StringFormat_Price)
 
                 productDiscount = 0
                 amountExcludeVAT = CDec(avgPricePerUnit * dtData.Rows(RowIndex)("ProductAmount"))
@@ -2297,23 +2293,22 @@ Public Class InventoryReportModule
                 End Select
 
 
-                ' pricePerUnitText holds the zero discount here and fills the discount column.
-                pricePerUnitText = Format(productDiscount, reportStringFormat.StringFormat_Price)
+                discountText = Format(productDiscount, reportStringFormat.StringFormat_Price)
                 netPriceText = Format(amountExcludeVAT, reportStringFormat.StringFormat_Price)
                 productVAT = Format(matVAT, reportStringFormat.StringFormat_Price)
 
                 amountWithVAT = Format(amountExcludeVAT + matVAT, reportStringFormat.StringFormat_Price)
 
                 ' The average and last-price columns stay empty in the without-cost variant.
-                totalText = ""
-                totalResult = ""
+                avgPricePerUnitText = ""
+                lastPricePerUnitText = ""
             Else
                 processStep = "Get Material Average and Last Price Per Unit"
                 Call GetMaterialAverageAndLastAndPricePerUnit(dtData, RowIndex, dtAverage, dtLast, _
                                                     avgPricePerUnit, lastPricePerUnit, pricePerUnit, checkMaterialID, checkUnitID)
-                netPriceIncludeVATText = Format(pricePerUnit, reportStringFormat.StringFormat_Price)
-                totalText = Format(avgPricePerUnit, reportStringFormat.StringFormat_Price)
-                totalResult = Format(lastPricePerUnit, reportStringFormat.StringFormat_Price)
+                pricePerUnitText = Format(pricePerUnit, reportStringFormat.StringFormat_Price)
+                avgPricePerUnitText = Format(avgPricePerUnit, reportStringFormat.StringFormat_Price)
+                lastPricePerUnitText = Format(lastPricePerUnit, reportStringFormat.StringFormat_Price)
 
                 amountText = Format(dtData.Rows(RowIndex)("ProductAmount"), reportStringFormat.StringFormat_Amount)
 
@@ -2324,7 +2319,7 @@ Public Class InventoryReportModule
                 ' totals follow the documents.
                 matVAT = CDec(dtData.Rows(RowIndex)("ProductTax"))
                 amountExcludeVAT = CDec(dtData.Rows(RowIndex)("ProductNetPrice"))
-                pricePerUnitText = Format(productDiscount, reportStringFormat.StringFormat_Price)
+                discountText = Format(productDiscount, reportStringFormat.StringFormat_Price)
                 netPriceText = Format(amountExcludeVAT, reportStringFormat.StringFormat_Price)
                 productVAT = Format(matVAT, reportStringFormat.StringFormat_Price)
                 amountWithVAT = Format(dtData.Rows(RowIndex)("ProductNetPrice") + dtData.Rows(RowIndex)("ProductTax"), reportStringFormat.StringFormat_Price)
@@ -2332,13 +2327,12 @@ Public Class InventoryReportModule
 
             If viewOnlySummary = False Then
                 ' Slot order after the unit is last price, average, price per unit, quantity,
-                ' discount, net, VAT and total. netPriceIncludeVATText fills price per unit
-                ' and pricePerUnitText fills discount.
+                ' discount, net, VAT and total.
                 InventoryReport_Data.InsertInventoryDataIntoList(invenReportList, _
                                                                      docDate, docNumber, refDocNumber, invoiceRef, dueDate, _
                                                                      productLevelCode, matGroupCode, matGroupName, matDeptCode, _
-                                                                     matDeptName, matCode, matName, unitName, totalResult, totalText, _
-                                                                     netPriceIncludeVATText, amountText, pricePerUnitText, netPriceText, productVAT, amountWithVAT, _
+                                                                     matDeptName, matCode, matName, unitName, lastPricePerUnitText, avgPricePerUnitText, _
+                                                                     pricePerUnitText, amountText, discountText, netPriceText, productVAT, amountWithVAT, _
                                                                      remarkText, "", matInvName, toInvName, fromInvName, "", InventoryReport_Data.ReportLineType.Detail)
 
             End If
@@ -2420,16 +2414,16 @@ Public Class InventoryReportModule
         Dim processDocDetail, processFirst As Boolean
 
         Dim amountWithVAT, amountText As String
-        Dim pricePerUnitText As String
-        Dim netPriceText, netPriceIncludeVATText As String
-        Dim totalText As String
+        Dim discountText As String
+        Dim netPriceText, pricePerUnitText As String
+        Dim avgPricePerUnitText As String
         Dim productLevelCode As String
         Dim productVAT As String
         Dim amountExcludeVAT As Decimal
 
         Dim pricePerUnit, avgPricePerUnit, lastPricePerUnit As Decimal
         Dim docDate, docNumber, refDocNumber, invoiceRef As String
-        Dim dueDate, remarkText, totalResult As String
+        Dim dueDate, remarkText, lastPricePerUnitText As String
         Dim matGroupCode, matGroupName, matDeptCode, matDeptName, unitName, matCode, matName As String
         Dim matInvName, fromInvName, toInvName As String
         Dim productDiscount, matVAT, matVAT_Percent As Decimal
@@ -2765,7 +2759,7 @@ Public Class InventoryReportModule
                         Call GetMaterialAveragePrice(dtData, indexDocDetail, dtAverage, _
                                                             avgPricePerUnit, checkMatID, checkUnitID)
 
-                        netPriceIncludeVATText = Format(avgPricePerUnit, reportStringFormat.StringFormat_Price)
+                        pricePerUnitText = Format(avgPricePerUnit, reportStringFormat.StringFormat_Price)
 
                         productDiscount = 0
                         amountExcludeVAT = CDec(avgPricePerUnit * dtData.Rows(indexDocDetail)("ProductAmount"))
@@ -2778,27 +2772,27 @@ Public Class InventoryReportModule
                         End Select
 
 
-                        pricePerUnitText = Format(productDiscount, reportStringFormat.StringFormat_Price)
+                        discountText = Format(productDiscount, reportStringFormat.StringFormat_Price)
                         netPriceText = Format(amountExcludeVAT, reportStringFormat.StringFormat_Price)
                         productVAT = Format(matVAT, reportStringFormat.StringFormat_Price)
                         amountWithVAT = Format(amountExcludeVAT + matVAT, reportStringFormat.StringFormat_Price)
 
-                        totalResult = ""
-                        totalText = ""
+                        lastPricePerUnitText = ""
+                        avgPricePerUnitText = ""
 
                     Else
                         Call GetMaterialAverageAndLastAndPricePerUnit(dtData, indexDocDetail, dtAverage, dtLast, _
                                                               avgPricePerUnit, lastPricePerUnit, pricePerUnit, checkMatID, checkUnitID)
-                        netPriceIncludeVATText = Format(pricePerUnit, reportStringFormat.StringFormat_Price)
-                        totalText = Format(avgPricePerUnit, reportStringFormat.StringFormat_Price)
-                        totalResult = Format(lastPricePerUnit, reportStringFormat.StringFormat_Price)
+                        pricePerUnitText = Format(pricePerUnit, reportStringFormat.StringFormat_Price)
+                        avgPricePerUnitText = Format(avgPricePerUnit, reportStringFormat.StringFormat_Price)
+                        lastPricePerUnitText = Format(lastPricePerUnit, reportStringFormat.StringFormat_Price)
 
                         amountText = Format(dtData.Rows(indexDocDetail)("ProductAmount"), reportStringFormat.StringFormat_Amount)
 
                         productDiscount = CDec(dtData.Rows(indexDocDetail)("ProductAmount") * dtData.Rows(indexDocDetail)("ProductPricePerUnit"))
                         productDiscount = CDec(productDiscount * dtData.Rows(indexDocDetail)("ProductDiscount") / 100 + dtData.Rows(indexDocDetail)("ProductDiscountAmount"))
 
-                        pricePerUnitText = Format(productDiscount, reportStringFormat.StringFormat_Price)
+                        discountText = Format(productDiscount, reportStringFormat.StringFormat_Price)
 
                         netPriceText = Format(dtData.Rows(indexDocDetail)("ProductNetPrice"), reportStringFormat.StringFormat_Price)
                         productVAT = Format(dtData.Rows(indexDocDetail)("ProductTax"), reportStringFormat.StringFormat_Price)
@@ -2811,8 +2805,8 @@ Public Class InventoryReportModule
                     If viewOnlySummary = False Then
                         InventoryReport_Data.InsertInventoryDataIntoList(invenReportList, _
                                                                             docDate, docNumber, refDocNumber, invoiceRef, dueDate, productLevelCode, _
-                                                                            matGroupCode, matGroupName, matDeptCode, matDeptName, matCode, matName, unitName, totalResult, totalText, netPriceIncludeVATText, _
-                                                                            amountText, pricePerUnitText, netPriceText, productVAT, amountWithVAT, _
+                                                                            matGroupCode, matGroupName, matDeptCode, matDeptName, matCode, matName, unitName, lastPricePerUnitText, avgPricePerUnitText, pricePerUnitText, _
+                                                                            amountText, discountText, netPriceText, productVAT, amountWithVAT, _
                                                                             remarkText, "", matInvName, toInvName, fromInvName, "", InventoryReport_Data.ReportLineType.Detail)
 
                     End If
@@ -2890,12 +2884,12 @@ Public Class InventoryReportModule
         Dim checkMaterialID, checkUnitID As Integer
         Dim RowIndex As Integer
 
-        Dim amountText, pricePerUnitText As String
-        Dim netPriceText, netPriceIncludeVATText As String
+        Dim amountText, discountText As String
+        Dim netPriceText, pricePerUnitText As String
         Dim productDiscount, amountExcludeVAT As Decimal
         Dim avgPrice As Decimal
 
-        Dim docDate, docNumber, matInvName As String
+        Dim docDate, docNumber, docTypeName As String
         Dim productLevelCode As String, matGroupCode, matGroupName, matDeptCode, matDeptName As String
         Dim matCode, matName, dueDate, remarkText, unitName As String
         Dim productVAT, amountWithVAT As String
@@ -2943,7 +2937,7 @@ Public Class InventoryReportModule
         dueDate = ""
         productLevelCode = ""
         remarkText = ""
-        matInvName = ""
+        docTypeName = ""
 
         processStep = "Insert Data To List"
         Dim processDocDetail As Boolean
@@ -3030,12 +3024,10 @@ Public Class InventoryReportModule
                     remarkText = ""
                 End If
 
-                ' matInvName carries DocumentTypeName here and fills the document-type column,
-                ' not a store column.
                 If IsDBNull(dtData.Rows(RowIndex)("DocumentTypeName")) = False Then
-                    matInvName = CStr(dtData.Rows(RowIndex)("DocumentTypeName"))
+                    docTypeName = CStr(dtData.Rows(RowIndex)("DocumentTypeName"))
                 Else
-                    matInvName = ""
+                    docTypeName = ""
                 End If
 
 
@@ -3076,14 +3068,14 @@ Public Class InventoryReportModule
 
             ' Reuses the previous average when the material and unit match the previous row.
             Call GetMaterialAveragePrice(dtData, RowIndex, dtAverage, avgPrice, checkMaterialID, checkUnitID)
-            netPriceIncludeVATText = Format(avgPrice, reportStringFormat.StringFormat_Price)
+            pricePerUnitText = Format(avgPrice, reportStringFormat.StringFormat_Price)
             amountText = Format(dtData.Rows(RowIndex)("ProductAmount"), reportStringFormat.StringFormat_Amount)
 
             productDiscount = 0
             ' Example: average 3.00 × quantity 12 = 36.00.
             amountExcludeVAT = CDec(avgPrice * dtData.Rows(RowIndex)("ProductAmount"))
 
-            pricePerUnitText = Format(productDiscount, reportStringFormat.StringFormat_Price)
+            discountText = Format(productDiscount, reportStringFormat.StringFormat_Price)
             netPriceText = Format(amountExcludeVAT, reportStringFormat.StringFormat_Price)
 
             productVAT = ""
@@ -3094,9 +3086,9 @@ Public Class InventoryReportModule
                 ' price-per-unit column and the VAT columns are blank.
                 InventoryReport_Data.InsertInventoryDataIntoList(invenReportList, _
                                                                      docDate, docNumber, "", "", dueDate, productLevelCode, _
-                                                                     matGroupCode, matGroupName, matDeptCode, matDeptName, matCode, matName, unitName, "", "", netPriceIncludeVATText, _
-                                                                     amountText, pricePerUnitText, netPriceText, productVAT, amountWithVAT, _
-                                                                     remarkText, "", "", "", "", matInvName, InventoryReport_Data.ReportLineType.Detail)
+                                                                     matGroupCode, matGroupName, matDeptCode, matDeptName, matCode, matName, unitName, "", "", pricePerUnitText, _
+                                                                     amountText, discountText, netPriceText, productVAT, amountWithVAT, _
+                                                                     remarkText, "", "", "", "", docTypeName, InventoryReport_Data.ReportLineType.Detail)
 
             End If
             With priceAllDocDetailData
@@ -3113,7 +3105,7 @@ Public Class InventoryReportModule
             docNumber = ""
             docDate = ""
             remarkText = ""
-            matInvName = ""
+            docTypeName = ""
 
         Next
 
@@ -3168,11 +3160,11 @@ Public Class InventoryReportModule
 
         Dim productLevelCode As String
 
-        Dim docDate, docNumber, matInvName As String
+        Dim docDate, docNumber, docTypeName As String
         Dim dueDate, remarkText As String
         Dim matGroupCode, matGroupName, matDeptCode, matDeptName, unitName, matCode, matName As String
-        Dim pricePerUnitText, productVAT As String
-        Dim netPriceText, netPriceIncludeVATText As String
+        Dim discountText, productVAT As String
+        Dim netPriceText, pricePerUnitText As String
         Dim avgPricePerUnit, productDiscount, amountExcludeVAT As Decimal
 
         Dim startDateForQuery, endDateForQuery As String
@@ -3208,7 +3200,7 @@ Public Class InventoryReportModule
         checkMatGroupID = -1
 
         chName = ""
-        matInvName = ""
+        docTypeName = ""
         docNumber = ""
         remarkText = ""
         dueDate = ""
@@ -3409,9 +3401,9 @@ Public Class InventoryReportModule
                         End If
 
                         If IsDBNull(dtData.Rows(indexDocDetail)("DocumentTypeName")) = False Then
-                            matInvName = CStr(dtData.Rows(indexDocDetail)("DocumentTypeName"))
+                            docTypeName = CStr(dtData.Rows(indexDocDetail)("DocumentTypeName"))
                         Else
-                            matInvName = ""
+                            docTypeName = ""
                         End If
 
                     End If
@@ -3423,14 +3415,14 @@ Public Class InventoryReportModule
                     End If
 
                     Call GetMaterialAveragePrice(dtData, indexDocDetail, dtAverage, avgPricePerUnit, checkMatID, checkUnitID)
-                    netPriceIncludeVATText = Format(avgPricePerUnit, reportStringFormat.StringFormat_Price)
+                    pricePerUnitText = Format(avgPricePerUnit, reportStringFormat.StringFormat_Price)
 
                     amountText = Format(dtData.Rows(indexDocDetail)("ProductAmount"), reportStringFormat.StringFormat_Amount)
 
                     productDiscount = 0
                     amountExcludeVAT = CDec(avgPricePerUnit * dtData.Rows(indexDocDetail)("ProductAmount"))
 
-                    pricePerUnitText = Format(productDiscount, reportStringFormat.StringFormat_Price)
+                    discountText = Format(productDiscount, reportStringFormat.StringFormat_Price)
                     netPriceText = Format(amountExcludeVAT, reportStringFormat.StringFormat_Price)
                     productVAT = ""
                     amountWithVAT = ""
@@ -3438,9 +3430,9 @@ Public Class InventoryReportModule
                     If viewOnlySummary = False Then
                         InventoryReport_Data.InsertInventoryDataIntoList(invenReportList, _
                                                                                 docDate, docNumber, "", "", dueDate, productLevelCode, _
-                                                                                matGroupCode, matGroupName, matDeptCode, matDeptName, matCode, matName, unitName, "", "", netPriceIncludeVATText, _
-                                                                                amountText, pricePerUnitText, netPriceText, productVAT, amountWithVAT, _
-                                                                                remarkText, "", "", "", "", matInvName, InventoryReport_Data.ReportLineType.Detail)
+                                                                                matGroupCode, matGroupName, matDeptCode, matDeptName, matCode, matName, unitName, "", "", pricePerUnitText, _
+                                                                                amountText, discountText, netPriceText, productVAT, amountWithVAT, _
+                                                                                remarkText, "", "", "", "", docTypeName, InventoryReport_Data.ReportLineType.Detail)
 
                     End If
                     With totalPriceData
@@ -3455,7 +3447,7 @@ Public Class InventoryReportModule
                     docNumber = ""
                     docDate = ""
                     remarkText = ""
-                    matInvName = ""
+                    docTypeName = ""
 
                 Else
                     If processFirst = True Then
@@ -3522,9 +3514,7 @@ Public Class InventoryReportModule
 
         ''' <summary>
         ''' Positional: 27 text arguments in fixed order, then the line type. Callers pass the
-        ''' product level code as shopCode, which lands in StoreCode. Several callers hold
-        ''' values in variables named for other columns, so go by position rather than by
-        ''' variable name.
+        ''' product level code as shopCode, which lands in StoreCode.
         ''' </summary>
         Public Shared Sub InsertInventoryDataIntoList(ByRef invenReportList As List(Of InventoryReport_Data), ByVal docDate As String, ByVal docNumber As String, ByVal refDocNumber As String, ByVal invoiceRef As String, ByVal dueDate As String, _
                                                       ByVal shopCode As String, ByVal materialGroupCode As String, ByVal materialGroupName As String, ByVal materialDeptCode As String, ByVal materialDeptName As String, _
