@@ -600,11 +600,7 @@ Public Class InventoryReportModule
                 Or checkDocShopID <> dtData.Rows(RowIndex)("ShopID") Then
                 processDocDetail = True
             Else
-                If RowIndex = 0 Then
-                    processDocDetail = False
-                Else
-                    processDocDetail = False
-                End If
+                processDocDetail = False
             End If
 
             If processDocDetail = True Then
@@ -1729,8 +1725,7 @@ Public Class InventoryReportModule
     ''' are used whatever the thread culture is.
     ''' </summary>
     Private Shared Function DisplayDateForInvariantCulture(ByVal dt As Date, ByVal displayFormat As String) As String
-        Dim enusCulture As CultureInfo = CultureInfo.InvariantCulture
-        Return dt.ToString(displayFormat, enusCulture)
+        Return dt.ToString(displayFormat, CultureInfo.InvariantCulture)
     End Function
     ''' <summary>
     ''' Removes VAT from a VAT-inclusive unit price using the row's own net and VAT totals, so
@@ -1840,11 +1835,7 @@ Public Class InventoryReportModule
                     ' current rate of 12 that is 30.00 again. When UnitSmallAmount is 0 the
                     ' stored price is kept unscaled.
                     If dtLastPrice.Rows(index)("UnitSmallAmount") <> 0 Then
-                        If dtLastPrice.Rows(index)("UnitSmallAmount") <> 0 Then
-                            lastPrice = (lastPrice * dtLastPrice.Rows(index)("ProductAmount") * rate) / dtLastPrice.Rows(index)("UnitSmallAmount")
-                        Else
-                            lastPrice = 0
-                        End If
+                        lastPrice = (lastPrice * dtLastPrice.Rows(index)("ProductAmount") * rate) / dtLastPrice.Rows(index)("UnitSmallAmount")
                     End If
 
                     Exit For
